@@ -1,0 +1,5 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class MWCFVerCheck_Download
+    Inherits System.ServiceProcess.ServiceBase
+
+End Class
