@@ -309,13 +309,13 @@ Public Class MWCFVerCheck_Download
             .CloseTimeout = New TimeSpan(0, 1, 10)
 
             .ReaderQuotas.MaxArrayLength = Integer.MaxValue
-            .ReaderQuotas.MaxStringContentLength = Integer.MaxValue
+            .ReaderQuotas.MaxStringContentLength = 8192
             .ReaderQuotas.MaxNameTableCharCount = Integer.MaxValue
             .ReaderQuotas.MaxBytesPerRead = Integer.MaxValue
             .ReaderQuotas.MaxDepth = Integer.MaxValue
-            .MaxReceivedMessageSize = 2147483647
+            .MaxReceivedMessageSize = 65536
             .MaxBufferPoolSize = 2147483647
-            .MaxBufferSize = Integer.MaxValue
+            .MaxBufferSize = 65536
             .MaxConnections = Integer.MaxValue
             .ListenBacklog = Integer.MaxValue
             .ReaderQuotas.MaxDepth = 64

@@ -68,6 +68,16 @@ Public Class HostedServiceTests
     End Sub
 
     <Fact>
+    Public Sub Host_RefusesTcpRequestsBeyondItsQuotas()
+        IO.File.WriteAllText(Upstream("host.txt"), "host")
+        Dim tcp As New NetTcpBinding(SecurityMode.None)
+        tcp.SendTimeout = TimeSpan.FromSeconds(5)
+        Dim client As New Service1Client(tcp, New EndpointAddress(TcpUri))
+        Assert.ThrowsAny(Of Exception)(Function() client.DownLoadFile(New String("a"c, 9000) & "/host.txt"))
+        client.Abort()
+    End Sub
+
+    <Fact>
     Public Sub VerCheck_LogsEachCheckAgainstRemoteServer()
         Dim sLog As String = svc.WaitForLog("##########---->检测升级结束(")
         Assert.Contains("##########---->开始检测升级(", sLog)
