@@ -111,7 +111,7 @@ Public Class MWCFVerCheck_Download
         WcfMode = MidaviaShared.MidaviaStrIoClass.GetS.RIni(sSetupFile, "wcf", "WcfMode", "Local")
         P_MarketId = MidaviaShared.MidaviaStrIoClass.GetS.RIni(sSetupFile, "wcf", "P_MarketId", "")
         CheckInterNetAddress = MidaviaShared.MidaviaStrIoClass.GetS.RIni(sSetupFile, "wcf", "InterNetAddress", "www.baidu.com")
-        MidaviaShared.MidaviaStrIoClass.GetS.WIni(sSetupFile, "wcf", "VerCheckTime", "300000")
+        MidaviaShared.MidaviaStrIoClass.GetS.WIni(sSetupFile, "wcf", "VerCheckTime", MidaviaShared.MidaviaStrIoClass.GetS.RIni(sSetupFile, "wcf", "VerCheckTime", "300000"))
         VerCheckTime = Val(MidaviaShared.MidaviaStrIoClass.GetS.RIni(sSetupFile, "wcf", "VerCheckTime", "1200000"))
         httpPort = "42223"
         httpCallBackPort = "42224"
