@@ -168,6 +168,7 @@ Public Class MWCFVerCheck_Download
             tmrHostWcf.Start()
         Catch ex As Exception
             WriteFile(sLogFile, ex.Message)
+            Throw
         End Try
 
 
