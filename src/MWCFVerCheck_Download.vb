@@ -365,22 +365,23 @@ Public Class MWCFVerCheck_Download
 
 
     Public Function ProcessBatchFile(ByVal sBatFile As String) As Integer
-        Dim myProcess As New Process
-        Dim myProcessStartInfo As New ProcessStartInfo
-        myProcessStartInfo.UseShellExecute = False
-        myProcessStartInfo.CreateNoWindow = True
-        myProcess.StartInfo = myProcessStartInfo
-        myProcess.StartInfo.FileName = sBatFile
-        myProcess.StartInfo.WorkingDirectory = My.Computer.FileSystem.GetParentPath(sBatFile)
-        myProcess.Start()
-        myProcess.WaitForExit(15000)
+        Using myProcess As New Process
+            Dim myProcessStartInfo As New ProcessStartInfo
+            myProcessStartInfo.UseShellExecute = False
+            myProcessStartInfo.CreateNoWindow = True
+            myProcess.StartInfo = myProcessStartInfo
+            myProcess.StartInfo.FileName = sBatFile
+            myProcess.StartInfo.WorkingDirectory = My.Computer.FileSystem.GetParentPath(sBatFile)
+            myProcess.Start()
+            myProcess.WaitForExit(15000)
 
-        If Not myProcess.HasExited Then
-            myProcess.Kill()
-            Return 1
-        End If
+            If Not myProcess.HasExited Then
+                myProcess.Kill()
+                Return 1
+            End If
 
-        Return 0
+            Return 0
+        End Using
     End Function
 
     Private Sub WriteFile(ByVal sFile As String, ByVal sString As String, Optional ByVal sMode As String = "APP")
