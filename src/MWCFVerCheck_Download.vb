@@ -27,7 +27,7 @@ Public Class MWCFVerCheck_Download
     Dim httpCallBackPort As String = "42224"
     Dim ServerIp As String = "192.168.1.188"
     Dim WcfInstance As String = "WcfVerCherker"
-    Dim myCods As ServiceHost = Nothing
+    Dim myHost As ServiceHost = Nothing
     Dim WcfMode As String = "LANEND"
     Dim P_MarketId As String = ""
     Dim CheckInterNetAddress As String = "Http://www.baidu.com"
@@ -245,42 +245,42 @@ Public Class MWCFVerCheck_Download
     Private Function HostMeWcf() As Boolean
 
         Dim bAddrState As Boolean = False
-        Dim HtmlUri As Uri
+        Dim HttpUri As Uri
         Dim binding As NetTcpBinding
         Dim httpBinding As WSDualHttpBinding
         Dim TcpUri As Uri
-        Dim httpbaseaddress As Uri
+        Dim PipeUri As Uri
 
-        If Not myCods Is Nothing Then
+        If Not myHost Is Nothing Then
             Try
-                myCods.ChannelDispatchers.Clear()
-                myCods.Close()
-                myCods.Abort()
-                myCods = Nothing
+                myHost.ChannelDispatchers.Clear()
+                myHost.Close()
+                myHost.Abort()
+                myHost = Nothing
             Catch ex As Exception
                 WriteFile(sLogFile, "【HostMeWcf】" + vbCrLf + ex.Message)
 
                 If Not ex.InnerException Is Nothing Then
                     WriteFile(sLogFile, "【Inner】" + vbCrLf + ex.InnerException.Message)
                 End If
-                myCods = Nothing
+                myHost = Nothing
             End Try
         End If
 
         EndUseIp = "Localhost"
-        HtmlUri = New Uri("http://" + EndUseIp + ":" + httpPort + "/" + WcfInstance)
+        HttpUri = New Uri("http://" + EndUseIp + ":" + httpPort + "/" + WcfInstance)
         TcpUri = New Uri("net.tcp://" + EndUseIp + ":" + WcfPort + "/" + WcfInstance)
-        httpbaseaddress = New Uri("net.pipe://localhost/" + WcfInstance)
+        PipeUri = New Uri("net.pipe://localhost/" + WcfInstance)
 
         WriteFile(sLogFile, "【HostMeWcf】开始HostWcf ")
-        WriteFile(sLogFile, "HtmlUri(本地Ip宿主使用):" + HtmlUri.ToString)
+        WriteFile(sLogFile, "HtmlUri(本地Ip宿主使用):" + HttpUri.ToString)
         WriteFile(sLogFile, "TcpUri(本地Ip宿主使用):" + TcpUri.ToString)
-        WriteFile(sLogFile, "PipeUri(本地Ip宿主使用):" + httpbaseaddress.ToString)
+        WriteFile(sLogFile, "PipeUri(本地Ip宿主使用):" + PipeUri.ToString)
 
         Dim smb As New ServiceMetadataBehavior()
 
 
-        myCods = New ServiceHost(GetType(WcfVerChecker), HtmlUri, TcpUri, httpbaseaddress)
+        myHost = New ServiceHost(GetType(WcfVerChecker), HttpUri, TcpUri, PipeUri)
 
         httpBinding = New WSDualHttpBinding
         With httpBinding
@@ -339,13 +339,13 @@ Public Class MWCFVerCheck_Download
             .TransactionProtocol = TransactionProtocol.WSAtomicTransactionOctober2004
         End With
 
-        myCods.Description.Behaviors.Add(smb)
+        myHost.Description.Behaviors.Add(smb)
 
-        myCods.AddServiceEndpoint(GetType(IService1), httpBinding, "")
-        myCods.AddServiceEndpoint(GetType(IService1), binding, "")
-        myCods.AddServiceEndpoint(GetType(IService1), PipeBinding, "")
+        myHost.AddServiceEndpoint(GetType(IService1), httpBinding, "")
+        myHost.AddServiceEndpoint(GetType(IService1), binding, "")
+        myHost.AddServiceEndpoint(GetType(IService1), PipeBinding, "")
 
-        myCods.Open()
+        myHost.Open()
 
         WriteFile(sLogFile, "【HostMeWcf】HostWcf Vercher !!成功 ")
         Return True
