@@ -25,7 +25,7 @@ Namespace Global.GetWcfDataSetVerChecker
         End Sub
 
         ''' <summary>Downloads each remote file that is missing here or older here, and gives it the remote's time</summary>
-        Public Sub GetUPdate()
+        Public Sub GetUpdate()
             Dim sDir As String = WcfVerChecker.UpdateFolder()
             For Each row As DataRow In client.GetVerList().Tables(0).Rows
                 Dim sFile As String = IO.Path.Combine(sDir, row("FileName"))

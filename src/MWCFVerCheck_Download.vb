@@ -119,9 +119,9 @@ Public Class MWCFVerCheck_Download
 
     End Sub
 
-    Private Function ReplPath(ByVal sFile As String, Optional ByVal dReplSystemPatha As Boolean = True) As String
+    Private Function ReplPath(ByVal sFile As String, Optional ByVal bReplSystemPath As Boolean = True) As String
         Dim sRunFile As String = sFile
-        If dReplSystemPatha = True Then
+        If bReplSystemPath = True Then
             sRunFile = ReplaceExp(sRunFile, "@path/", AppDomain.CurrentDomain.SetupInformation.ApplicationBase)
         End If
         Return sRunFile
@@ -183,14 +183,14 @@ Public Class MWCFVerCheck_Download
         End If
         Dim acc As AccWcfData = Nothing
         Dim id As Guid = Guid.NewGuid
-        Dim sfidx As String = id.ToString
+        Dim sCheckId As String = id.ToString
         Try
             tmrVerCheck.Stop()
-            WriteFile(sLogFile, "##########---->开始检测升级(" + sfidx + ")")
+            WriteFile(sLogFile, "##########---->开始检测升级(" + sCheckId + ")")
             acc = New AccWcfData(sSetupFile)
-            acc.GetUPdate()
+            acc.GetUpdate()
 
-            WriteFile(sLogFile, "##########---->检测升级结束(" + sfidx + ")")
+            WriteFile(sLogFile, "##########---->检测升级结束(" + sCheckId + ")")
         Catch ex As Exception
             WriteFile(sLogFile, "CheckVer!!" + vbCrLf + ex.Message)
 

@@ -112,7 +112,7 @@ Public Class HostedServiceTests
 
     Private Shared Sub Update(ByVal sSetup As String)
         Dim acc As New AccWcfData(sSetup)
-        acc.GetUPdate()
+        acc.GetUpdate()
         acc.CloseClient()
         acc.Dispose()
     End Sub
@@ -121,7 +121,7 @@ Public Class HostedServiceTests
     Public Sub AccWcfData_ThrowsForEmptyRemoteServer()
         Dim sSetup As String = IO.Path.Combine(svc.Root, "Empty.Ini")
         IO.File.WriteAllText(sSetup, "[wcf]" & vbCrLf & "RemoteServer=" & vbCrLf)
-        Assert.ThrowsAny(Of Exception)(Sub() Call New AccWcfData(sSetup).GetUPdate())
+        Assert.ThrowsAny(Of Exception)(Sub() Call New AccWcfData(sSetup).GetUpdate())
     End Sub
 
 End Class
