@@ -182,8 +182,7 @@ Public Class MWCFVerCheck_Download
             Exit Sub
         End If
         Dim acc As AccWcfData = Nothing
-        Dim id As Guid = Guid.NewGuid
-        Dim sCheckId As String = id.ToString
+        Dim sCheckId As String = Guid.NewGuid.ToString
         Try
             tmrVerCheck.Stop()
             WriteFile(sLogFile, "##########---->开始检测升级(" + sCheckId + ")")
@@ -237,14 +236,12 @@ Public Class MWCFVerCheck_Download
     End Sub
 
     Private Function ReplaceExp(ByVal srcstr, ByVal patrn, ByVal replStr) As String
-        Dim regEx As New Regex("", RegexOptions.IgnoreCase)
-        ReplaceExp = regEx.Replace(srcstr, patrn, replStr, RegexOptions.IgnoreCase)
+        ReplaceExp = Regex.Replace(srcstr, patrn, replStr, RegexOptions.IgnoreCase)
     End Function
 
 
     Private Function HostMeWcf() As Boolean
 
-        Dim bAddrState As Boolean = False
         Dim HttpUri As Uri
         Dim binding As NetTcpBinding
         Dim httpBinding As WSDualHttpBinding
@@ -313,9 +310,8 @@ Public Class MWCFVerCheck_Download
             .ReaderQuotas.MaxStringContentLength = 8192
             .ReaderQuotas.MaxNameTableCharCount = Integer.MaxValue
             .ReaderQuotas.MaxBytesPerRead = Integer.MaxValue
-            .ReaderQuotas.MaxDepth = Integer.MaxValue
             .MaxReceivedMessageSize = 65536
-            .MaxBufferPoolSize = 2147483647
+            .MaxBufferPoolSize = Integer.MaxValue
             .MaxBufferSize = 65536
             .MaxConnections = Integer.MaxValue
             .ListenBacklog = Integer.MaxValue
@@ -328,7 +324,7 @@ Public Class MWCFVerCheck_Download
             .SendTimeout = New TimeSpan(0, 30, 10)
             .ReceiveTimeout = New TimeSpan(0, 30, 10)
             .OpenTimeout = New TimeSpan(0, 1, 10)
-            .MaxReceivedMessageSize = 2147483647
+            .MaxReceivedMessageSize = Integer.MaxValue
             .Security.Mode = NetNamedPipeSecurityMode.None
             .ReaderQuotas.MaxArrayLength = Integer.MaxValue
             .ReaderQuotas.MaxStringContentLength = Integer.MaxValue
